@@ -1,3 +1,4 @@
+Imports System.Collections.Specialized
 Imports System.IO
 Imports System.Net
 Imports System.Text
@@ -52,6 +53,20 @@ Public Class MandatoryFieldsTests
         Return Regex.Matches(html, "type=""checkbox"" name=""([^""]+)""( checked=""checked"")? />\s*<input [^>]*value=""([^""]*)"" />\s*<input [^>]*/>\s*<input [^>]*value=""([^""]*)"" />").Cast(Of Match)()
     End Function
 
+    ' Posts the form back as a browser does, with the ticks of the fields given (module/field) turned over
+    Private Shared Function Press(ByVal html As String, ByVal moduleName As String, ByVal button As String, ParamArray turned As String()) As String
+        Dim form As New NameValueCollection From {{button, button}}
+        For Each input As Match In Regex.Matches(html, "<input [^>]*type=""hidden""[^>]*>")
+            form.Add(Regex.Match(input.Value, " name=""([^""]*)""").Groups(1).Value, WebUtility.HtmlDecode(Regex.Match(input.Value, " value=""([^""]*)""").Groups(1).Value))
+        Next
+        For Each box In Checkboxes(html)
+            If box.Groups(2).Success Xor turned.Contains(box.Groups(4).Value & "/" & box.Groups(3).Value) Then form.Add(box.Groups(1).Value, "on")
+        Next
+        Using web As New WebClient
+            Return Encoding.UTF8.GetString(web.UploadValues(PageUrl & moduleName, form))
+        End Using
+    End Function
+
     ' Two screen headings, each before its fields
     Private Shared Sub AssertListed(ByVal html As String)
         Assert.Equal(2, Regex.Matches(html, "14px'>").Count)
@@ -64,6 +79,15 @@ Public Class MandatoryFieldsTests
         Dim html = Open("STORE")
         AssertListed(html)
         Assert.Equal({"POC_REQHOCODE", "SIC_RECVDBY"}, Checkboxes(html).Where(Function(box) box.Groups(2).Success).Select(Function(box) box.Groups(3).Value))
+    End Sub
+
+    <Fact>
+    Public Sub Update_saves_each_fields_tick_for_its_own_row()
+        Seed(Rows)
+        Dim html = Press(Open("STORE"), "STORE", "Btupdate", "STORE/SIC_RECVDBY", "STORE/poc_dispatch")
+        Assert.Contains("ShowError('Info','Data updated successfully')", html)
+        Assert.Equal({"OTHER|poc_dispatch|N|1", "STORE|poc_dispatch|Y|1", "STORE|POC_REQHOCODE|Y|1", "STORE|SIC_RECVDBY|N|1"},
+                     Sql("SELECT MDC_MODULE, MDC_FIELD, MDC_REQ, MDD_EDITDATE IS NOT NULL FROM MANDATORYFIELDS ORDER BY MDC_MODULE, MDC_FIELD"))
     End Sub
 
 End Class
