@@ -90,4 +90,17 @@ Public Class MandatoryFieldsTests
                      Sql("SELECT MDC_MODULE, MDC_FIELD, MDC_REQ, MDD_EDITDATE IS NOT NULL FROM MANDATORYFIELDS ORDER BY MDC_MODULE, MDC_FIELD"))
     End Sub
 
+    <Fact>
+    Public Sub Generate_adds_the_modules_default_fields_once()
+        Seed()
+        Press(Open("OTHER"), "OTHER", "btngenerate")
+        Dim html = Press(Open("STORE"), "STORE", "btngenerate")
+        Assert.Contains("ShowError('Info','Data saved successfully')", html)
+        AssertListed(html)
+        Press(html, "STORE", "btngenerate")
+        Assert.Equal({"OTHER|PURCHASE ORDER|poc_dispatch|N", "OTHER|PURCHASE ORDER|POC_REQHOCODE|N", "OTHER|STOREISSUE|SIC_RECVDBY|N",
+                      "STORE|PURCHASE ORDER|poc_dispatch|N", "STORE|PURCHASE ORDER|POC_REQHOCODE|N", "STORE|STOREISSUE|SIC_RECVDBY|N"},
+                     Sql("SELECT MDC_MODULE, MDC_SCREEN, MDC_FIELD, MDC_REQ FROM MANDATORYFIELDS ORDER BY MDC_MODULE, MDC_SCREEN, MDC_FIELD"))
+    End Sub
+
 End Class
