@@ -103,4 +103,25 @@ Public Class MandatoryFieldsTests
                      Sql("SELECT MDC_MODULE, MDC_SCREEN, MDC_FIELD, MDC_REQ FROM MANDATORYFIELDS ORDER BY MDC_MODULE, MDC_SCREEN, MDC_FIELD"))
     End Sub
 
+    <Fact>
+    Public Sub Errors_are_logged_and_saves_answer_that_they_failed()
+        Seed(Rows)
+        Dim html = Open("STORE"), log = Path.Combine(Src, "App_Data", "error.log")
+        Dim before = If(File.Exists(log), File.ReadAllText(log), "")
+        Sql("RENAME TABLE MANDATORYFIELDS TO MANDATORYFIELDS_GONE")
+        Try
+            Assert.Contains("</html>", Open("STORE"))
+            Assert.Contains("Method : Page_Load", File.ReadAllText(log).Substring(before.Length))
+            Assert.Contains("ShowError('Info','Data cannot be saved')", Press(html, "STORE", "Btupdate"))
+            Assert.Contains("ShowError('Info','Data cannot be saved')", Press(html, "STORE", "btngenerate"))
+        Finally
+            Sql("RENAME TABLE MANDATORYFIELDS_GONE TO MANDATORYFIELDS")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Close_closes_the_window_without_posting()
+        Assert.Matches("name=""btclose""[^>]*onclick=""window.close\(\); return false;""", Open("STORE"))
+    End Sub
+
 End Class
