@@ -44,17 +44,13 @@ Namespace Cylaza.Mediware.CAS.Core
                           End Sub)
         End Function
 
-        ' Runs the work in one transaction: all of it is saved, or none; False when the database refuses it
+        ' Runs the work in one transaction: all of it is saved, or none; the database's error goes on to the page
         Private Function RunAll(ByVal work As Action(Of MySqlCommand)) As Boolean
-            Try
-                Using con = Connect(), tran = con.BeginTransaction(), cmd As New MySqlCommand("", con, tran)
-                    work(cmd)
-                    tran.Commit()
-                End Using
-                Return True
-            Catch ex As MySqlException
-                Return False
-            End Try
+            Using con = Connect(), tran = con.BeginTransaction(), cmd As New MySqlCommand("", con, tran)
+                work(cmd)
+                tran.Commit()
+            End Using
+            Return True
         End Function
 
     End Class

@@ -132,6 +132,7 @@ Public Class PharmacyStore_PSMandatoryFields
 
             Return _PharmacystoreBLL.Updatemandatoryfields(Mandatory)
         Catch ex As Exception
+            _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             Return False
         End Try
     End Function
@@ -197,6 +198,7 @@ Public Class PharmacyStore_PSMandatoryFields
             obj.SQL = object_List
             Return _PharmacystoreBLL.GenerateMandatory(obj)
         Catch ex As Exception
+            _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             Return False
         End Try
     End Function
