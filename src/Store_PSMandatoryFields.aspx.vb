@@ -63,13 +63,13 @@ Public Class PharmacyStore_PSMandatoryFields
             Dim k As Integer = 1
             Dim row As DataRow
             Dim drow As DataRow
-            Dim bss As Integer = 0
+            Dim headerAdded As Integer = 0
 
             For i As Integer = 0 To dt_Screen.Rows.Count - 1
-                bss = 0
+                headerAdded = 0
                 For j As Integer = 0 To _dt.Rows.Count - 1
                     If _dt.Rows(j).Item("MDC_SCREEN").ToString() = dt_Screen.Rows(i).Item("MDC_SCREEN").ToString() Then
-                        If bss = 0 Then
+                        If headerAdded = 0 Then
                             drow = dtnew.NewRow()
                             drow("MDC_FIELDDESC") = dt_Screen.Rows(i).Item("MDC_SCREEN").ToString()
                             drow("cspan") = "2"
@@ -77,7 +77,7 @@ Public Class PharmacyStore_PSMandatoryFields
                             drow("MDC_REQ") = "T"
                             drow("display") = "none"
                             dtnew.Rows.Add(drow)
-                            bss = 1
+                            headerAdded = 1
                         End If
 
                         row = dtnew.NewRow()
