@@ -60,7 +60,6 @@ Public Class PharmacyStore_PSMandatoryFields
             dtnew.Columns.Add("HStyle")
             dtnew.Columns.Add("display")
 
-            Dim k As Integer = 1
             Dim row As DataRow
             Dim drow As DataRow
             Dim headerAdded As Integer = 0
@@ -90,7 +89,6 @@ Public Class PharmacyStore_PSMandatoryFields
                         row("HStyle") = ""
                         row("display") = ""
                         dtnew.Rows.Add(row)
-                        k = k + 1
                     End If
                 Next
             Next
@@ -103,7 +101,6 @@ Public Class PharmacyStore_PSMandatoryFields
     Private Function SaveMandatoryField() As Boolean
         Try
             Dim Mandatory As New List(Of MandatoryfieldDTO)
-            Dim dt_RptVST_RES As New DataTable
             Dim chk As CheckBox
             Dim Moduleval As String
             Dim screenval As String
